@@ -41,7 +41,7 @@ CONF
 }
 
 stop() {
-  [ -f log/nginx.pid ] && nginx -p "$top/log" -c "$top/log/nginx.conf" -s stop || true
+  [ -f log/nginx.pid ] && nginx -p "$top/log" -c "$top/log/nginx.conf" -s stop 2>/dev/null || true
   [ -f log/fastcgi.pid ] && kill "$(cat log/fastcgi.pid)" 2>/dev/null || true
   rm -f log/fastcgi.pid
   if [ -f log/mariadb.started ]; then service mariadb stop >>log/mariadb.log 2>&1; rm log/mariadb.started; fi
