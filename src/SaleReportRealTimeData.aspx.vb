@@ -21,20 +21,24 @@ Public Class PromiseData_SaleReportRealTimeData
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         objCnn = objDB.EstablishConnection 'Connect DB
-        ' FormatParam must run before InvC is built, because it fills CultureString and
-        ' CurrencyFormat, and both are used when rendering numbers.
-        xUtilsFunc.FormatParam(formatObject, 1, objCnn)
-        InvC = New System.Globalization.CultureInfo(formatObject.CultureString)
+        Try
+            ' FormatParam must run before InvC is built, because it fills CultureString and
+            ' CurrencyFormat, and both are used when rendering numbers.
+            xUtilsFunc.FormatParam(formatObject, 1, objCnn)
+            InvC = New System.Globalization.CultureInfo(formatObject.CultureString)
 
-        Dim _SummarySaleRealTime_Data As List(Of SummarySaleRealTime_Data)
-        Dim action As String = Request.Params("action")
-        ' Output is produced only for the GenarateGridViewOnLoad action. Any other or missing
-        ' action value writes nothing from this handler.
-        Select Case action
-            Case "GenarateGridViewOnLoad"
-                _SummarySaleRealTime_Data = ClsSaleReports.SummarySaleReportRealTime(objDB, objCnn)
-                GenarateGridView(_SummarySaleRealTime_Data)
-        End Select
+            Dim _SummarySaleRealTime_Data As List(Of SummarySaleRealTime_Data)
+            Dim action As String = Request.Params("action")
+            ' Output is produced only for the GenarateGridViewOnLoad action. Any other or missing
+            ' action value writes nothing from this handler.
+            Select Case action
+                Case "GenarateGridViewOnLoad"
+                    _SummarySaleRealTime_Data = ClsSaleReports.SummarySaleReportRealTime(objDB, objCnn)
+                    GenarateGridView(_SummarySaleRealTime_Data)
+            End Select
+        Finally
+            objCnn.Close()
+        End Try
 
 
     End Sub

@@ -105,6 +105,22 @@ Public Class SaleReportRealTimeDataTests
     End Sub
 
     <Fact>
+    Public Sub ClosesItsConnectionAfterEachRequest()
+        Reset(7, 0)
+        Report()
+        Dim before As Object = Connections()
+        For i As Integer = 1 To 10
+            Report()
+            Call New WebClient().DownloadString(PageUrl)
+        Next
+        Assert.Equal(before, Connections())
+    End Sub
+
+    Private Function Connections() As Object
+        Return MySqlHelper.ExecuteScalar(ConnectionString, "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'pos'")
+    End Function
+
+    <Fact>
     Public Sub WritesNothingWithoutAnAction()
         Reset(7, 0)
         AddLevel(1, "Drinks", 100, EarlyToday, 10)
