@@ -49,13 +49,8 @@ Public Class PromiseData_SaleReportRealTimeData
     ''' SummarySaleColumn(0) must exist because it supplies the header captions.
     ''' </summary>
     Public Sub GenarateGridView(ByVal objData As List(Of SummarySaleRealTime_Data))
-        'Initial DataTable 
-        Dim _style_td_pic As String = ""
         Dim Display_report_form As String = ""
-        Dim dt_report As New DataTable
-        Dim total_sale_amount As Decimal = 0.0
         Dim Row_style As String = ""
-        Dim objStrBuilder As StringBuilder
 
         '*********** CreateDtReport   *************
         Display_report_form &= " <table cellspacing="" 0""  cellpadding="" 4""  border="" 1""  style="" border-color:#000666;border-width:1px;border-style:None;border-collapse:collapse;width:100%;"" >"
@@ -180,10 +175,6 @@ Public Class PromiseData_SaleReportRealTimeData
         Next
         Display_report_form &= " </tbody>"
         Display_report_form &= " </table>"
-        ' The builder receives the already concatenated string, so all of the string building
-        ' happens in the concatenations above.
-        objStrBuilder = New StringBuilder
-        objStrBuilder.Append(Display_report_form)
-        Response.Write(objStrBuilder.ToString)
+        Response.Write(Display_report_form)
     End Sub
 End Class
